@@ -450,7 +450,7 @@ Public Partial Class RoutePlotPanel
         Dim sunMapPoint As PointF = PointF.Empty
         ' Date.UtcNow is read here independently of the cached grayline minute. The Sun marker and
         ' darkness state can differ from the shading by up to a minute.
-        Dim drawSunMarker = _showGrayline AndAlso TryGetSubsolarMapPoint(imageRect, Date.UtcNow, sunMapPoint)
+        Dim sunMarkerVisible = _showGrayline AndAlso TryGetSubsolarMapPoint(imageRect, Date.UtcNow, sunMapPoint)
 
         If hasDestination Then
             destinationIsDark = IsCoordinateInDarkness(DestinationCoordinate, Date.UtcNow)
@@ -490,7 +490,7 @@ Public Partial Class RoutePlotPanel
             e.Graphics.DrawImage(_mapImage, imageRect)
             DrawGraylineOverlay(e.Graphics, imageRect)
 
-            If drawSunMarker AndAlso panelBounds.Contains(Point.Round(sunMapPoint)) Then
+            If sunMarkerVisible AndAlso panelBounds.Contains(Point.Round(sunMapPoint)) Then
                 DrawSunMarker(e.Graphics, sunMapPoint, panelBounds)
             End If
 
@@ -542,7 +542,7 @@ Public Partial Class RoutePlotPanel
         ' Since the anchor is the Home point, this returns originPoint unchanged.
         Dim zoomedOriginPoint = TransformPointForZoom(originPoint, originPoint, sourceAnchor, _zoomFactor)
 
-        If drawSunMarker Then
+        If sunMarkerVisible Then
 
             Dim zoomedSunPoint = TransformPointForZoom(sunMapPoint, originPoint, sourceAnchor, _zoomFactor)
 
@@ -865,6 +865,55 @@ Public Partial Class RoutePlotPanel
         End Try
 
         Return bitmap
+
+    End Function
+
+    ''' <summary>
+    ''' Places the subsolar point on the map by the forward form of the mapping that
+    ''' BuildGraylineBitmap inverts, so the Sun marker sits at the centre of the daylit area.
+    ''' Returns False with no Home coordinate or no map image.
+    ''' </summary>
+    Private Function TryGetSubsolarMapPoint(imageRect As RectangleF, utcNow As Date, ByRef mapPoint As PointF) As Boolean
+
+        mapPoint = PointF.Empty
+
+        If OriginCoordinate Is Nothing OrElse _mapImage Is Nothing Then
+            Return False
+        End If
+
+        Dim latitude As Double
+        Dim longitude As Double
+
+        CalculateSubsolarPoint(utcNow, latitude, longitude)
+
+        Dim centerLatitude = ToRadians(OriginCoordinate.Latitude)
+        Dim subsolarLatitude = ToRadians(latitude)
+        Dim longitudeDifference = ToRadians(longitude - OriginCoordinate.Longitude)
+
+        ' Central angle and initial bearing from Home to the subsolar point. The clamp stops
+        ' rounding beyond plus or minus 1 from producing NaN.
+        Dim cosineOfCentralAngle = (Math.Sin(centerLatitude) * Math.Sin(subsolarLatitude)) +
+                                   (Math.Cos(centerLatitude) * Math.Cos(subsolarLatitude) * Math.Cos(longitudeDifference))
+        Dim centralAngle = Math.Acos(Math.Max(-1.0R, Math.Min(1.0R, cosineOfCentralAngle)))
+        Dim initialBearing = Math.Atan2(Math.Sin(longitudeDifference) * Math.Cos(subsolarLatitude),
+                                        (Math.Cos(centerLatitude) * Math.Sin(subsolarLatitude)) -
+                                        (Math.Sin(centerLatitude) * Math.Cos(subsolarLatitude) * Math.Cos(longitudeDifference)))
+
+        Dim radius = ((centralAngle / Math.PI) ^ _distanceExponent) * _distanceScaleCorrection
+        radius = Math.Max(0.0R, Math.Min(1.0R, radius))
+
+        Dim drawnAngle = initialBearing + ToRadians(_bearingCorrectionDegrees)
+
+        ' The same Home pixel and outer radius as the route vector in OnPaint.
+        Dim scaleX = imageRect.Width / _mapImage.Width
+        Dim scaleY = imageRect.Height / _mapImage.Height
+        Dim radiusPixels = radius * _sourceOuterRadius * Math.Min(scaleX, scaleY)
+
+        mapPoint = New PointF(
+            imageRect.Left + (_sourceOriginX * scaleX) + CSng(Math.Sin(drawnAngle) * radiusPixels),
+            imageRect.Top + (_sourceOriginY * scaleY) - CSng(Math.Cos(drawnAngle) * radiusPixels))
+
+        Return True
 
     End Function
 

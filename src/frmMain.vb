@@ -120,6 +120,8 @@ Public Class frmMain
         Padding = New Padding(10)
 
         Dim root As New TableLayoutPanel()
+        ' Laid out only once the window has its size, so the fields keep the widths set below.
+        root.SuspendLayout()
         root.Dock = DockStyle.Fill
         root.BackColor = LANMEVANHouseStyle.Navy
         root.ColumnCount = 3
@@ -162,6 +164,7 @@ Public Class frmMain
         root.Controls.Add(statusPanel, 0, 4)
         root.SetColumnSpan(statusPanel, 3)
 
+        root.ResumeLayout(False)
         ResumeLayout(True)
     End Sub
 
@@ -211,6 +214,9 @@ Public Class frmMain
         Dim group As GroupBox = CreateGroup("STATION (HOME)")
 
         Dim table As New TableLayoutPanel()
+        ' Laid out only once the group has its cell, so the fields keep the widths set below.
+        group.SuspendLayout()
+        table.SuspendLayout()
         table.Dock = DockStyle.Fill
         table.ColumnCount = 2
         table.RowCount = 4
@@ -244,6 +250,8 @@ Public Class frmMain
         table.SetColumnSpan(note, 2)
 
         group.Controls.Add(table)
+        table.ResumeLayout(False)
+        group.ResumeLayout(False)
         Return group
     End Function
 
@@ -251,6 +259,9 @@ Public Class frmMain
         Dim group As GroupBox = CreateGroup("DXCC DESTINATION")
 
         Dim table As New TableLayoutPanel()
+        ' Laid out only once the group has its cell, so the fields keep the widths set below.
+        group.SuspendLayout()
+        table.SuspendLayout()
         table.Dock = DockStyle.Fill
         table.ColumnCount = 6
         table.RowCount = 4
@@ -361,6 +372,8 @@ Public Class frmMain
         AddHandler txtDxCallsign.Leave, AddressOf DxCallsignLeave
 
         group.Controls.Add(table)
+        table.ResumeLayout(False)
+        group.ResumeLayout(False)
         Return group
     End Function
 
@@ -629,6 +642,7 @@ Public Class frmMain
         ' Persists the grayline choice on every change. This also runs when the load sets the box
         ' from the stored value, which rewrites the same value.
         SetConfigurationValues(
+            _configurationPath,
             "Map",
             New Dictionary(Of String, String) From {
                 {"ShowGrayline", chkGrayline.Checked.ToString()}
@@ -779,6 +793,7 @@ Public Class frmMain
             ' minimized.
             Dim restored = view.RestoreBounds
             SetConfigurationValues(
+            _configurationPath,
             "MapView",
             New Dictionary(Of String, String) From {
                 {"Left", restored.Left.ToString(CultureInfo.InvariantCulture)},
@@ -801,14 +816,15 @@ Public Class frmMain
     ''' next section header, or at the end of the file, in dictionary order. A missing section is
     ''' appended at the end of the file.
     ''' </summary>
-    Private Sub SetConfigurationValues(
+    Friend Shared Sub SetConfigurationValues(
+    configurationPath As String,
     sectionName As String,
     ByVal values As Dictionary(Of String, String))
 
         Dim lines As New List(Of String)
 
-        If File.Exists(_configurationPath) Then
-            lines.AddRange(File.ReadAllLines(_configurationPath))
+        If File.Exists(configurationPath) Then
+            lines.AddRange(File.ReadAllLines(configurationPath))
         End If
 
         Dim sectionIndex As Integer = -1
@@ -903,7 +919,7 @@ Public Class frmMain
 
         End If
 
-        File.WriteAllLines(_configurationPath, lines.ToArray())
+        File.WriteAllLines(configurationPath, lines.ToArray())
 
     End Sub
 
@@ -1516,8 +1532,9 @@ Public Class frmMain
         Dim headingFormat As String = "F" & _settings.HeadingDecimals.ToString(CultureInfo.InvariantCulture)
         lblShortHeading.Text = result.ShortPathHeading.ToString(headingFormat,
             CultureInfo.InvariantCulture) & "° T"
-        lblLongHeading.Text = result.LongPathHeading.ToString(headingFormat,
-            CultureInfo.InvariantCulture) & "° T"
+        ' The long path is blank while its setting is off, as the clocks are for theirs.
+        lblLongHeading.Text = If(_settings.ShowLongPath, result.LongPathHeading.ToString(headingFormat,
+            CultureInfo.InvariantCulture) & "° T", String.Empty)
         If UsesKilometers() Then
             lblDistancePrimary.Text = result.DistanceKilometers.ToString("N0",
                 CultureInfo.CurrentCulture) & " km"
