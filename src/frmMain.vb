@@ -1871,7 +1871,7 @@ Public Class frmMain
         Return box
     End Function
 
-    Private Shared Sub AddPlainLabel(table As TableLayoutPanel, text As String, column As Integer, row As Integer)
+    Friend Shared Sub AddPlainLabel(table As TableLayoutPanel, text As String, column As Integer, row As Integer)
         Dim label As New Label()
         label.Text = text
         label.ForeColor = Color.White

@@ -184,13 +184,7 @@ Public Class frmSettings
     End Function
 
     Private Shared Sub AddRow(table As TableLayoutPanel, row As Integer, caption As String, field As Control)
-        Dim label As New Label()
-        label.Text = caption
-        label.ForeColor = Color.White
-        label.Font = LANMEVANHouseStyle.CreateLabelFont(9.0F)
-        label.Dock = DockStyle.Fill
-        label.TextAlign = ContentAlignment.MiddleLeft
-        table.Controls.Add(label, 0, row)
+        frmMain.AddPlainLabel(table, caption, 0, row)
 
         field.Dock = DockStyle.Fill
         field.Margin = New Padding(3, 1, 3, 1)
