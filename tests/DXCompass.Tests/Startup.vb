@@ -86,11 +86,10 @@ Friend Module Startup
         Return Member(Of Control)(target, name).Text
     End Function
 
-    Function Click(target As Object, name As String) As Object
+    Sub Click(target As Object, name As String)
         Member(Of Button)(target, name).PerformClick()
         Application.DoEvents()
-        Return Nothing
-    End Function
+    End Sub
 
     ''' <summary>
     ''' The stand-in QRZ server on a free loopback port, with QRZ_XML_URL pointing the MSXML
