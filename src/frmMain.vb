@@ -492,6 +492,7 @@ Public Class frmMain
 
         ' Latitude/longitude block.
         Dim latBlock As TableLayoutPanel = CreateFieldTable(2, 98.0F)
+        latBlock.SuspendLayout()
         latBlock.Dock = DockStyle.Fill
         txtDxLatitude = AddFieldRow(latBlock, 0, "Latitude:", True)
         txtDxLongitude = AddFieldRow(latBlock, 1, "Longitude:", True)
@@ -603,6 +604,7 @@ Public Class frmMain
         table.Controls.Add(routePlot, 0, 2)
 
         group.Controls.Add(table)
+        latBlock.ResumeLayout(False)
 
         Return group
     End Function

@@ -30,6 +30,8 @@ Public Class MainWindowTests
             Assert.Equal("UTC+9.0", Text(form, "txtUtcOffset"))
             Assert.Equal("36.40° N", Text(form, "txtDxLatitude"))
             Assert.Equal("138.38° E", Text(form, "txtDxLongitude"))
+            Dim longitudeBox = Member(Of TextBox)(form, "txtDxLongitude")
+            Assert.True(TextRenderer.MeasureText(longitudeBox.Text, longitudeBox.Font).Width <= longitudeBox.ClientSize.Width)
             Assert.Equal("PM96EJ", Text(form, "txtResolvedGrid"))
             Assert.Equal("313° T", Text(form, "lblShortHeading"))
             Assert.Equal("133° T", Text(form, "lblLongHeading"))
