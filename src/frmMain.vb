@@ -1537,7 +1537,7 @@ Public Class frmMain
         ' The long path is blank while its setting is off, as the clocks are for theirs.
         lblLongHeading.Text = If(_settings.ShowLongPath, result.LongPathHeading.ToString(headingFormat,
             CultureInfo.InvariantCulture) & "° T", String.Empty)
-        If UsesKilometers() Then
+        If UsesKilometers(_settings) Then
             lblDistancePrimary.Text = result.DistanceKilometers.ToString("N0",
                 CultureInfo.CurrentCulture) & " km"
             lblDistanceSecondary.Text = result.DistanceMiles.ToString("N0",
@@ -1552,7 +1552,7 @@ Public Class frmMain
         routePlot.ShortPathHeading = result.ShortPathHeading
         routePlot.DistanceMiles = result.DistanceMiles
         routePlot.DistanceKilometers = result.DistanceKilometers
-        routePlot.DistanceUnits = If(UsesKilometers(), "Kilometers", "Miles")
+        routePlot.DistanceUnits = If(UsesKilometers(_settings), "Kilometers", "Miles")
 
         ' With auto zoom on, ApplyAutomaticZoom sets the plot zoom for the new distance; otherwise
         ' the plot is simply repainted.
@@ -1570,8 +1570,8 @@ Public Class frmMain
     ''' Accepts "Kilometers", "Kilometres" or "km", ignoring case and surrounding spaces. Any other
     ''' value, including none, means miles.
     ''' </summary>
-    Private Function UsesKilometers() As Boolean
-        Dim units As String = If(_settings.DistanceUnits, String.Empty).Trim()
+    Friend Shared Function UsesKilometers(settings As AppSettings) As Boolean
+        Dim units As String = If(settings.DistanceUnits, String.Empty).Trim()
         Return String.Equals(units, "Kilometers", StringComparison.OrdinalIgnoreCase) OrElse
                String.Equals(units, "Kilometres", StringComparison.OrdinalIgnoreCase) OrElse
                String.Equals(units, "km", StringComparison.OrdinalIgnoreCase)
@@ -1767,7 +1767,7 @@ Public Class frmMain
 
         lblShortHeading.Text = "---° T"
         lblLongHeading.Text = "---° T"
-        If UsesKilometers() Then
+        If UsesKilometers(_settings) Then
             lblDistancePrimary.Text = "--- km"
             lblDistanceSecondary.Text = "--- mi"
         Else

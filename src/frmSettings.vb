@@ -62,12 +62,7 @@ Public Class frmSettings
         cboDistanceUnits = New ComboBox()
         cboDistanceUnits.DropDownStyle = ComboBoxStyle.DropDownList
         cboDistanceUnits.Items.AddRange(New Object() {"Miles", "Kilometers"})
-        ' The same spellings that the main window reads as kilometres; anything else is miles.
-        Dim units As String = If(settings.DistanceUnits, String.Empty).Trim()
-        cboDistanceUnits.SelectedIndex = If(
-            String.Equals(units, "Kilometers", StringComparison.OrdinalIgnoreCase) OrElse
-            String.Equals(units, "Kilometres", StringComparison.OrdinalIgnoreCase) OrElse
-            String.Equals(units, "km", StringComparison.OrdinalIgnoreCase), 1, 0)
+        cboDistanceUnits.SelectedIndex = If(frmMain.UsesKilometers(settings), 1, 0)
         AddRow(display, 1, "Distance Units:", cboDistanceUnits)
 
         nudHeadingDecimals = New NumericUpDown()
