@@ -692,10 +692,9 @@ Public NotInheritable Class MapProfileRepository
                 profileSectionUsesLegacyKeys = True
             End If
 
-            ' The declared coordinates must fall inside Center.Grid. The comparison is on the
-            ' whole string, so Grid has to be written at the same precision that
-            ' GetGridFromCoordinates returns.
-            Dim declaredGrid As String = MaidenheadCalculator.GetGridFromCoordinates(centerLatitude.Value, centerLongitude.Value).ToUpperInvariant()
+            ' The declared coordinates must fall inside Center.Grid. GetGridFromCoordinates
+            ' returns six characters, so it is cut to the length of a four-character Grid.
+            Dim declaredGrid As String = MaidenheadCalculator.GetGridFromCoordinates(centerLatitude.Value, centerLongitude.Value).ToUpperInvariant().Substring(0, centerGrid.Length)
 
             If Not String.Equals(declaredGrid, centerGrid, StringComparison.OrdinalIgnoreCase) Then
                 Throw New ApplicationException(

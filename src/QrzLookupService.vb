@@ -135,7 +135,7 @@ Public NotInheritable Class QrzLookupService
     End Function
 
     Public Shared Function Authenticate(username As String, password As String, agent As String) As String
-        Dim requestUrl = "https://xmldata.qrz.com/xml/current/?username=" & username & ";password=" & password & ";agent=" & agent
+        Dim requestUrl = "https://xmldata.qrz.com/xml/current/?username=" & Uri.EscapeDataString(username) & ";password=" & Uri.EscapeDataString(password) & ";agent=" & Uri.EscapeDataString(agent)
         Dim httpRequest = CreateObject("MSXML2.XMLHTTP.6.0")
         ' False makes the request synchronous, so Send blocks until the response arrives.
         httpRequest.Open("GET", requestUrl, False)

@@ -597,6 +597,7 @@ Public Class frmCreateMap
         ' valid below.
         _suppressOriginEvents = True
         _radCallsign.Checked = True
+        _radGrid.Checked = False
         _txtOriginCallsign.Text = callsign
         _txtOriginGrid.Text = grid
         ' A callsign resolve always replaces the origin label; a grid center only fills it when it
@@ -632,6 +633,7 @@ Public Class frmCreateMap
 
         _suppressOriginEvents = True
         _radGrid.Checked = True
+        _radCallsign.Checked = False
         _txtOriginGrid.Text = grid
         If _txtOriginLabel.Text.Trim().Length = 0 Then _txtOriginLabel.Text = grid
         _txtLatitude.Text = FormatCoordinate(center.Latitude)

@@ -39,7 +39,8 @@ Public Class MapProfileTests
     End Sub
 
     ''' <summary>
-    ''' The draft sidecar goes through IniFile, the sidecar of another identity is skipped.
+    ''' The draft sidecar goes through IniFile, also for a four-character grid; the sidecar of
+    ''' another identity is skipped.
     ''' </summary>
     <Fact>
     Sub LoadProfilesReadsADraftBackAndSkipsAMismatchedSidecar()
@@ -47,7 +48,12 @@ Public Class MapProfileTests
         SavePng(Path.Combine(maps, "JN58td.png"))
         File.WriteAllLines(Path.Combine(maps, "FN31PR.map.ini"), {"[Profile]", "ProfileId=JN58TD"})
 
-        Dim profile As MapProfile = MapProfileRepository.LoadProfiles(maps).Single()
+        SavePng(Path.Combine(maps, "FN31.png"))
+
+        Dim profiles As List(Of MapProfile) = MapProfileRepository.LoadProfiles(maps)
+        Assert.Equal({"FN31", "JN58TD"}, profiles.Select(Function(loaded) loaded.ProfileId))
+        Assert.Equal(41.5, profiles(0).CenterLatitude.Value, 6)
+        Dim profile As MapProfile = profiles(1)
 
         Assert.Equal("JN58TD", profile.ProfileId)
         Assert.Equal("JN58TD", profile.CenterGrid)

@@ -55,7 +55,7 @@ Public Class QrzTests
     End Sub
 
     <Fact>
-    Sub LookupReportsConfigurationAndLoginFaults()
+    Sub LookupReportsConfigurationAndLoginFaultsAndSendsThePasswordWhole()
         Dim configFile As String = Path.Combine(Path.GetTempPath(), "QRZ_CONFIG-" & Guid.NewGuid().ToString("N") & ".ini")
         Dim server = StartQrzServer(New StringWriter())
         Try
@@ -64,6 +64,9 @@ Public Class QrzTests
 
             File.WriteAllLines(configFile, {"username=LANMEVAN", "password=wrong", "agent=DXCompass"})
             Assert.Equal("QRZ authentication error: Username/password incorrect", New QrzLookupService(configFile).Lookup("K1ABC").ErrorMessage)
+
+            File.WriteAllLines(configFile, {"username=W1URL", "password=pa&ss;word#1", "agent=DXCompass"})
+            Assert.True(New QrzLookupService(configFile).Lookup("K1ABC").Success)
         Finally
             server.Stop()
         End Try
