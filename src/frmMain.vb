@@ -139,8 +139,7 @@ Public Class frmMain
 
         Dim header As Control = BuildHeader()
         root.Controls.Add(header, 0, 0)
-        ' GetControlFromPosition(0, 0) returns the header just added.
-        root.SetColumnSpan(root.GetControlFromPosition(0, 0), 3)
+        root.SetColumnSpan(header, 3)
 
         Dim homeGroup As GroupBox = BuildHomeGroup()
         Dim destinationGroup As GroupBox = BuildDestinationGroup()
@@ -453,17 +452,13 @@ Public Class frmMain
         txtLocalTime = AddClockRow(table, 0, "Local Time:", lblLocalDetail)
         txtLocalTime.Width = 108
         txtLocalTime.Anchor = AnchorStyles.Left
-        ' The detail label is read back from column 2 of the row AddClockRow just filled.
-        lblLocalDetail = CType(table.GetControlFromPosition(2, 0), Label)
         txtUtcTime = AddClockRow(table, 1, "UTC:", lblUtcDetail)
         txtUtcTime.Width = 108
         txtUtcTime.Anchor = AnchorStyles.Left
-        lblUtcDetail = CType(table.GetControlFromPosition(2, 1), Label)
         txtDxTime = AddClockRow(table, 2, "DX Local Time:*", lblDxDetail)
         txtDxTime.Width = 108
         txtDxTime.Anchor = AnchorStyles.Left
         txtDxTime.ForeColor = LANMEVANHouseStyle.Gold
-        lblDxDetail = CType(table.GetControlFromPosition(2, 2), Label)
 
         Dim note As New Label()
         note.Text = "* Estimated from the entity reference UTC offset."
