@@ -1023,7 +1023,7 @@ Public NotInheritable Class MapProfileRepository
             Throw New ApplicationException(section & "." & name & " must be blank or a valid number.")
         End If
 
-        Return New Nullable(Of Double)(result)
+        Return result
 
     End Function
 

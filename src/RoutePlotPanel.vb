@@ -722,7 +722,7 @@ Public Partial Class RoutePlotPanel
 
         ' Caps the longer side at 900 px and never upscales. For example, a 2400 x 2500 map gives
         ' scale 0.36 and an 864 x 900 layer.
-        Dim graylineScale = Math.Min(1.0R, 900.0R / CType(Math.Max(_mapImage.Width, _mapImage.Height), Double))
+        Dim graylineScale = Math.Min(1.0R, 900.0R / Math.Max(_mapImage.Width, _mapImage.Height))
         Dim overlayWidth = Math.Max(1, CInt(Math.Round(_mapImage.Width * graylineScale)))
         Dim overlayHeight = Math.Max(1, CInt(Math.Round(_mapImage.Height * graylineScale)))
         Dim bitmap As New Bitmap(overlayWidth, overlayHeight, Imaging.PixelFormat.Format32bppArgb)

@@ -609,7 +609,7 @@ Public Class frmMain
 
         ' The track bar holds zoom in tenths, so 10..50 maps to 1.00X..5.00X. For example, a value
         ' of 25 gives 2.5, shown as "2.50X".
-        Dim zoomValue As Single = CSng(trkZoom.Value) / 10.0F
+        Dim zoomValue As Single = trkZoom.Value / 10.0F
         routePlot.ZoomFactor = zoomValue
         If lblZoomValue IsNot Nothing Then
             lblZoomValue.Text = zoomValue.ToString("0.00", CultureInfo.InvariantCulture) & "X"
