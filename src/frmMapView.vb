@@ -287,9 +287,9 @@ Public Class frmMapView
 	End Sub
 
 	Private Sub ZoomChanged(sender As Object, e As EventArgs)
-		Dim z As Single = _trkZoom.Value / 10.0F
-		_mapPlot.ZoomFactor = z
-		_lblZoomValue.Text = z.ToString("0.00", Globalization.CultureInfo.InvariantCulture) & "X"
+		Dim zoomValue As Single = _trkZoom.Value / 10.0F
+		_mapPlot.ZoomFactor = zoomValue
+		_lblZoomValue.Text = zoomValue.ToString("0.00", Globalization.CultureInfo.InvariantCulture) & "X"
 		If Not _updatingFromMain Then RaiseEvent ZoomChangedByUser(Me, EventArgs.Empty)
 	End Sub
 
